@@ -9,4 +9,4 @@ runuser -u postgres -- psql -q -v ON_ERROR_STOP=1 <<'SQL'
 SELECT 'CREATE ROLE evlavel LOGIN PASSWORD ''evlavel''' WHERE NOT EXISTS (SELECT FROM pg_roles WHERE rolname = 'evlavel')\gexec
 SELECT 'CREATE DATABASE evlavel OWNER evlavel' WHERE NOT EXISTS (SELECT FROM pg_database WHERE datname = 'evlavel')\gexec
 SQL
-PGPASSWORD=evlavel psql -q -v ON_ERROR_STOP=1 -h localhost -U evlavel -d evlavel -f EvlavelData/Schema.sql
+PGPASSWORD=evlavel PGOPTIONS=--client-min-messages=warning psql -q -v ON_ERROR_STOP=1 -h localhost -U evlavel -d evlavel -f EvlavelData/Schema.sql
