@@ -40,14 +40,12 @@ Public Class LogonHandlerTests
 
     <Fact>
     Public Sub InactiveHandlerOrWrongConfirmationFails()
-        For Each sApplicationName In {"LogonTests4", "LogonTests4Settings"}
-            Remember(NewApplication(sApplicationName), "TInactive", Confirmation(Password))
-            Assert.False(Logon(sApplicationName))
-            Remember(NewApplication(sApplicationName), "TActive", Confirmation("Wrong"))
-            Assert.False(Logon(sApplicationName))
+        NewApplication("LogonTests4Settings")
+        For Each arLogon As String() In {({"TInactive", Password}), ({"TActive", "Wrong"})}
+            Remember(NewApplication("LogonTests4"), arLogon(0), Confirmation(arLogon(1)))
+            Assert.False(Logon("LogonTests4"))
+            Assert.False(Logon("LogonTests4", "LogonTests4Settings"))
         Next
-        Remember(NewApplication("LogonTests4", Nothing), "TActive", Confirmation("Wrong"))
-        Assert.False(Logon("LogonTests4", "LogonTests4Settings"))
     End Sub
 
     <Fact>
