@@ -5,15 +5,12 @@ Public Enum OleDbType
     VarChar = 200
 End Enum
 
+'Passed by position, so the name is not kept; VarChar is the only type.
 Public Class OleDbParameter
-    Public Property ParameterName As String
-    Public Property OleDbType As OleDbType
     Public Property Size As Integer
     Public Property Value As Object
 
     Public Sub New(ByVal name As String, ByVal dataType As OleDbType, ByVal size As Integer)
-        ParameterName = name
-        OleDbType = dataType
         Me.Size = size
     End Sub
 End Class
