@@ -6,7 +6,7 @@ Public Class LogonHandlerTests
     Private Const ConnectionString As String = "Provider=SQLOLEDB;Data Source=localhost,5432;Initial Catalog=evlavel;User ID=evlavel;Password=evlavel"
 
     Public Sub New()
-        Execute("DELETE FROM dbo.""CK""; INSERT INTO dbo.""CK"" VALUES (@p)", CK)
+        Execute("DELETE FROM dbo.""CK""; INSERT INTO dbo.""CK"" VALUES (@p0)", CK)
         SaveHandler("TActive", "Yes", 5)
         SaveHandler("TInactive", "No", 6)
     End Sub
@@ -122,17 +122,17 @@ Public Class LogonHandlerTests
     End Function
 
     Private Shared Sub SaveHandler(ByVal sHandler As String, ByVal sActive As String, ByVal nBitWiseID As Long)
-        Execute("DELETE FROM dbo.""Handlers"" WHERE ""Handler"" = @p; INSERT INTO dbo.""Handlers"" VALUES (@p, @p1, @p2, @p3, @p4)",
+        Execute("DELETE FROM dbo.""Handlers"" WHERE ""Handler"" = @p0; INSERT INTO dbo.""Handlers"" VALUES (@p0, @p1, @p2, @p3, @p4)",
                 sHandler, Password, Hash(sActive, sHandler), Hash("No", sHandler), nBitWiseID)
     End Sub
 
-    'Runs SQL on the stand-in database, with the values as @p, @p1, @p2, ...
+    'Runs SQL on the stand-in database, with the values as @p0, @p1, ...
     Private Shared Sub Execute(ByVal sSQL As String, ByVal ParamArray arValues As Object())
         Using oConnection As New NpgsqlConnection("Host=localhost;Port=5432;Database=evlavel;Username=evlavel;Password=evlavel")
             oConnection.Open()
             Dim oCommand As New NpgsqlCommand(sSQL, oConnection)
             For i As Integer = 0 To arValues.Length - 1
-                oCommand.Parameters.AddWithValue("p" & If(i = 0, "", i.ToString), arValues(i))
+                oCommand.Parameters.AddWithValue("p" & i, arValues(i))
             Next
             oCommand.ExecuteNonQuery()
         End Using
