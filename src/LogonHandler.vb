@@ -156,7 +156,9 @@ Public Class LogonHandler
             Catch ex As Exception
             End Try
         End If
+        If DatabaseKey Is Nothing Then Return False
 
+        sHandler = ""
         If Not RunningKey Is Nothing Then
             sHandler = RunningKey.GetValue("KHDesktopHandler", "")
         End If
@@ -178,6 +180,7 @@ Public Class LogonHandler
 
 
         If sHandler = "" Then
+            If Not oKHData Is Nothing Then oKHData.Dispose()
             Return False
         Else
             Try
@@ -366,7 +369,9 @@ Public Class LogonHandler
             Catch ex As Exception
             End Try
         End If
+        If DatabaseKey Is Nothing Then Return False
 
+        sHandler = ""
         If Not RunningKey Is Nothing Then
             sHandler = RunningKey.GetValue("KHDesktopHandler", "")
         End If
@@ -532,6 +537,8 @@ Public Class LogonHandler
         End If
         If AppKey Is Nothing Then Return Nothing
 
+        EvlavelKey.Close()
+        SoftwareKey.Close()
         Return AppKey
     End Function
 

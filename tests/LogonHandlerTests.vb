@@ -46,6 +46,10 @@ Public Class LogonHandlerTests
             Assert.False(Logon("LogonTests4"))
             Assert.False(Logon("LogonTests4", "LogonTests4Settings"))
         Next
+        'A database that can't be opened fails the logon too.
+        Remember(NewApplication("LogonTests4", Nothing), "TActive", Confirmation(Password))
+        Assert.False(Logon("LogonTests4"))
+        Assert.False(Logon("LogonTests4", "LogonTests4"))
     End Sub
 
     <Fact>
@@ -90,7 +94,6 @@ Public Class LogonHandlerTests
     End Sub
 
     Private Shared Function Logon(ByVal sApplicationName As String, Optional ByVal sSetApplicationName As String = Nothing) As Boolean
-        LogonHandler.sHandler = ""
         If sSetApplicationName Is Nothing Then Return LogonHandler.LogonToEvlavel(sApplicationName)
         Return LogonHandler.LogonToEvlavel(sApplicationName, sSetApplicationName)
     End Function
