@@ -62,7 +62,7 @@ Public Class LogonHandler
 
     Public Shared Function LogonToEvlavel(ByVal sApplicationName As String) As Boolean
 
-        Dim AppKey As Microsoft.Win32.RegistryKey = ComponentLogon.LogonHandler.GetAppRegistryKey(sApplicationName)
+        Dim AppKey As Microsoft.Win32.RegistryKey = GetAppRegistryKey(sApplicationName)
 
         Dim sPassword As String = ""
         Dim sActive As String = ""
@@ -271,7 +271,7 @@ Public Class LogonHandler
 
     Public Shared Function LogonToEvlavel(ByVal sApplicationName As String, ByVal sSetApplicationName As String) As Boolean
 
-        Dim AppKey As Microsoft.Win32.RegistryKey = ComponentLogon.LogonHandler.GetAppRegistryKey(sApplicationName)
+        Dim AppKey As Microsoft.Win32.RegistryKey = GetAppRegistryKey(sApplicationName)
 
         Dim sPassword As String = ""
         Dim sActive As String = ""
