@@ -556,7 +556,7 @@ Public Class LogonHandler
     End Function
 
     Private Shared Function CKName() As String
-        Return Environment.UserDomainName.ToString + "-" + Environment.MachineName.ToString
+        Return Environment.UserDomainName + "-" + Environment.MachineName
     End Function
 
 End Class
